@@ -1798,6 +1798,7 @@ Sub Outboundary()
       Dim TopBnd As New BOUNDOBJ
       Dim BottomBnd As New BOUNDOBJ
       Console.WriteLine("Glue")
+      totalenuovitri = 0
       'Creazione forzata file btg versione 10
       BTGv = 10
       'Estrazione negli opportuni oggetti delle coordinate di bordo da file di tile boundary
@@ -1935,7 +1936,6 @@ Sub Gluetri(ByRef _bobj As BOUNDOBJ)
   Dim accuracy As Double = 0.00001
 
   Dim nuovitr As Integer = 0
-  totalenuovitri = 0
 
   boundtype = _bobj.BorderType
   bndmin = _bobj.BorderCoord
@@ -2221,9 +2221,10 @@ Sub Gluetri(ByRef _bobj As BOUNDOBJ)
                 q1 = (q1 / 127.5) - 1.0
                 q2 = (q2 / 127.5) - 1.0
                 Nstimcf = CSng(q1 + (q2 - q1) / (Tstimb - Tstim) * (Vstima - Tstim))
-                Nstimaf = Nstimaf / ((Nstimaf * Nstimaf + Nstimbf * Nstimbf + Nstimcf * Nstimcf))
-                Nstimbf = Nstimbf / ((Nstimaf * Nstimaf + Nstimbf * Nstimbf + Nstimcf * Nstimcf))
-                Nstimcf = Nstimcf / ((Nstimaf * Nstimaf + Nstimbf * Nstimbf + Nstimcf * Nstimcf))
+                Dim Nlen As Single = CSng(Math.Sqrt(Nstimaf * Nstimaf + Nstimbf * Nstimbf + Nstimcf * Nstimcf))
+                Nstimaf = Nstimaf / Nlen
+                Nstimbf = Nstimbf / Nlen
+                Nstimcf = Nstimcf / Nlen
 
                 Nstim = CheckByte(Nstimaf)
                 Nstimb = CheckByte(Nstimbf)

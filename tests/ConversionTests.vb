@@ -33,7 +33,7 @@ Public Class ConversionTests
     Public Sub ProfilesHoldTheBorderVerticesSorted()
         Dim dir = NewFolder(), file = Path.Combine(dir, "tile.btg")
         ' Vertices in descending longitude and latitude, so that each profile must be sorted.
-        Dim geo = MakeTile(file, 10, Lons.Reverse().ToArray(), Lats.Reverse().ToArray(), Function(i, j) 100 + 10 * i + 5 * j)
+        Dim geo = MakeTile(file, 10, Lons.Reverse().ToArray(), Lats.Reverse().ToArray(), Function(i, j) GridHeight(2 - i, 2 - j))
         Run(dir, "-i", file, "-oTBleft", "9", "-oTBright", "9.125", "-oTBtop", "45.125", "-oTBbottom", "45")
         ' Suffix, tag, border value, the vertices on the border as (position along it, height).
         Dim sides = {Tuple.Create("TBL", "fi", 9.0, geo.Where(Function(g) g(0) = 9.0).Select(Function(g) {g(1), g(2)})),

@@ -72,7 +72,7 @@ Public Class GlueTests
         ' The profile runs from 200 m at latitude 45 to 203 m at 45.125.
         For k = 0 To 8
             Dim i = k Mod 3, j = k \ 3
-            Dim height = If(i = 2, 200 + 3 * (Lats(j) - 45) / 0.125, 100 + 10 * i + 5 * j)
+            Dim height = If(i = 2, 200 + 3 * (Lats(j) - 45) / 0.125, GridHeight(i, j))
             AssertNear(height, verts(k)(2), 0.05)
         Next
     End Sub

@@ -151,9 +151,14 @@ Public Module TileHelper
         Return geo
     End Function
 
-    ''' <summary>The usual test tile: a 3 × 3 grid, heights 100 + 10 i + 5 j.</summary>
+    ''' <summary>The usual test tile's height at Lons(i), Lats(j).</summary>
+    Public Function GridHeight(i As Integer, j As Integer) As Double
+        Return 100 + 10 * i + 5 * j
+    End Function
+
+    ''' <summary>The usual test tile: a 3 × 3 grid with GridHeight.</summary>
     Public Function MakeGrid(file As String, version As Integer, Optional points As Integer()() = Nothing) As List(Of Double())
-        Return MakeTile(file, version, Lons, Lats, Function(i, j) 100 + 10 * i + 5 * j, points)
+        Return MakeTile(file, version, Lons, Lats, AddressOf GridHeight, points)
     End Function
 
     Public Function ReadTile(file As String) As Tile
@@ -185,7 +190,7 @@ Public Module TileHelper
                         Case 4
                             For k = 1 To length \ 16 : t.Cols.Add({r.ReadSingle(), r.ReadSingle(), r.ReadSingle(), r.ReadSingle()}) : Next
                         Case Else
-                            Dim indices = Enumerable.Range(0, length \ If(wide, 4, 2)).Select(Function(x) If(wide, r.ReadUInt32(), CUInt(r.ReadUInt16()))).ToArray()
+                            Dim indices = Enumerable.Range(0, length \ If(wide, 4, 2)).Select(Function(x) CUInt(count())).ToArray()
                             If type = 9 Then t.Points.Add(indices) Else t.Tris.Add(indices)
                     End Select
                 Next

@@ -362,7 +362,7 @@ Public Sub Main()
       Usage()
   Else
 
-      Using reader As BinaryReader = New BinaryReader(File.Open(filein, FileMode.Open))
+      Using reader As BinaryReader = New BinaryReader(File.Open(filein, FileMode.Open, FileAccess.Read))
 
         Dim pos As Integer = 0
 
@@ -1803,7 +1803,7 @@ Sub Outboundary()
       BTGv = 10
       'Estrazione negli opportuni oggetti delle coordinate di bordo da file di tile boundary
       If filegLeft <> "" Then
-          Using reader As BinaryReader = New BinaryReader(File.Open(filegLeft, FileMode.Open))
+          Using reader As BinaryReader = New BinaryReader(File.Open(filegLeft, FileMode.Open, FileAccess.Read))
 
               LeftBnd.NumV = reader.ReadInt32
               LeftBnd.BorderType = reader.ReadString
@@ -1821,7 +1821,7 @@ Sub Outboundary()
       End If
 
       If filegRight <> "" Then
-          Using reader As BinaryReader = New BinaryReader(File.Open(filegRight, FileMode.Open))
+          Using reader As BinaryReader = New BinaryReader(File.Open(filegRight, FileMode.Open, FileAccess.Read))
 
               RightBnd.NumV = reader.ReadInt32
               RightBnd.BorderType = reader.ReadString
@@ -1839,7 +1839,7 @@ Sub Outboundary()
 
 
       If filegTop <> "" Then
-          Using reader As BinaryReader = New BinaryReader(File.Open(filegTop, FileMode.Open))
+          Using reader As BinaryReader = New BinaryReader(File.Open(filegTop, FileMode.Open, FileAccess.Read))
 
               TopBnd.NumV = reader.ReadInt32
               TopBnd.BorderType = reader.ReadString
@@ -1857,7 +1857,7 @@ Sub Outboundary()
 
       If filegBottom <> "" Then
 
-          Using reader As BinaryReader = New BinaryReader(File.Open(filegBottom, FileMode.Open))
+          Using reader As BinaryReader = New BinaryReader(File.Open(filegBottom, FileMode.Open, FileAccess.Read))
 
               BottomBnd.NumV = reader.ReadInt32
               BottomBnd.BorderType = reader.ReadString

@@ -4,8 +4,7 @@ Public Class ConversionTests
     Public Sub GeodeticGivesLongitudeLatitudeAndHeight()
         Dim dir = NewFolder(), file = Path.Combine(dir, "t.btg")
         Dim geo = MakeGrid(file, 10)
-        Run(dir, "-i", file, "-oGeod", "geod.btg")
-        Dim verts = ReadTile(Path.Combine(dir, "geod.btg")).Verts
+        Dim verts = Geodetic(dir, file).Verts
         Assert.Equal(geo.Count, verts.Count)
         For k = 0 To geo.Count - 1
             AssertNear(geo(k)(0), verts(k)(0), 0.00001)

@@ -1604,7 +1604,6 @@ Public Sub GEODtoECEF()
   Console.WriteLine("Converting coords from Geodetic to ECEF")
   Dim X0 As Double
   Dim Y0 As Double
-  Dim Z0 As Double
   Dim Lam As Double
   Dim Fi As Double
   Dim H As Double
@@ -1624,14 +1623,13 @@ Public Sub GEODtoECEF()
           v1 = semimajoraxes / Math.Sqrt(1.0 - eccentsquared * Math.Sin(Y0) * Math.Sin(Y0))
 
           'compute X, Y and Z
-          Dim Y1 As Double = (v1 + H) * Math.Cos(Y0) * Math.Cos(X0)
-          Dim X1 As Double = (v1 + H) * Math.Cos(Y0) * Math.Sin(X0)
+          Dim X1 As Double = (v1 + H) * Math.Cos(Y0) * Math.Cos(X0)
+          Dim Y1 As Double = (v1 + H) * Math.Cos(Y0) * Math.Sin(X0)
           ' (b² / a²) N equals (1 - e²) N, the Z term of the standard conversion.
           Dim Z1 As Double = ((semiminoraxes * semiminoraxes) / (semimajoraxes * semimajoraxes) * v1 + H) * Math.Sin(Y0)
-          ' Y1 holds the ECEF X component and X1 the Y component. The centre is the one read
-          ' from the file, not recomputed.
-          ver.Vertx = CSng(Y1 - BSphere1.BScenterx)
-          ver.Verty = CSng(X1 - BSphere1.BScentery)
+          ' The centre is the one read from the file, not recomputed.
+          ver.Vertx = CSng(X1 - BSphere1.BScenterx)
+          ver.Verty = CSng(Y1 - BSphere1.BScentery)
           ver.Vertz = CSng(Z1 - BSphere1.BScenterz)
   Next
 

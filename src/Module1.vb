@@ -859,31 +859,31 @@ Sub RPoints(ByRef reader)
 
           For ob As Integer = 0 To numoel - 1
               Dim oblen As UInt32 = reader.ReadUInt32()
-      Dim materialnamelen As Integer = 0
+      Dim propdatabytes As Integer = 0
               Dim pointidx As New POINTIDX
 
           ' An index whose flag bit is clear is never read and stays 0.
           If (1 And PropDatabyte) Then
                   vertp32 = reader.ReadUint32
-              materialnamelen = materialnamelen + 4
+              propdatabytes = propdatabytes + 4
               End If
               If (2 And PropDatabyte) Then
                   normp32 = reader.ReadUint32
-              materialnamelen = materialnamelen + 4
+              propdatabytes = propdatabytes + 4
               End If
               If (4 And PropDatabyte) Then
                   colorp32 = reader.ReadUint32
-              materialnamelen = materialnamelen + 4
+              propdatabytes = propdatabytes + 4
               End If
               If (8 And PropDatabyte) Then
                   texturep32 = reader.ReadUint32
-              materialnamelen = materialnamelen + 4
+              propdatabytes = propdatabytes + 4
               End If
 
               ' Only the first index set of each record is kept and the rest of its oblen bytes
               ' are skipped. The bound is a Long, so an oblen shorter than the indices skips
               ' nothing.
-              For j As Integer = 0 To oblen - materialnamelen - 1
+              For j As Integer = 0 To oblen - propdatabytes - 1
                   Dim iv As Byte = reader.ReadByte()
               Next
 
@@ -901,26 +901,26 @@ Sub RPoints(ByRef reader)
 
               Dim oblen As UInteger = reader.ReadUInt32()
 
-      Dim materialnamelen As Integer = 0
+      Dim propdatabytes As Integer = 0
       Dim pointidx As New POINTIDX
 
           If (1 And PropDatabyte) Then
                   vertp32 = reader.ReadUint16
-                  materialnamelen = materialnamelen + 2
+                  propdatabytes = propdatabytes + 2
               End If
               If (2 And PropDatabyte) Then
                   normp32 = reader.ReadUint16
-                  materialnamelen = materialnamelen + 2
+                  propdatabytes = propdatabytes + 2
               End If
               If (4 And PropDatabyte) Then
                   colorp32 = reader.ReadUint16
-                  materialnamelen = materialnamelen + 2
+                  propdatabytes = propdatabytes + 2
               End If
               If (8 And PropDatabyte) Then
                   texturep32 = reader.ReadUint16
-                  materialnamelen = materialnamelen + 2
+                  propdatabytes = propdatabytes + 2
               End If
-              For j As Integer = 0 To oblen - materialnamelen - 1
+              For j As Integer = 0 To oblen - propdatabytes - 1
                   Dim iv As Byte = reader.ReadByte()
               Next
               pointidx.Vertidx32 = vertp32
@@ -988,7 +988,7 @@ Sub RTriangleind(ByRef reader)
           For ob As Integer = 0 To numoel - 1
 
               Dim oblen As UInt32 = reader.ReadUInt32()
-      Dim materialnamelen As Integer = 0
+      Dim propdatabytes As Integer = 0
 
           ' itria32, itrib32, itric32 and texturep32 hold the vertex, normal, colour and texture
           ' index for flags 1, 2, 4 and 8.
@@ -997,19 +997,19 @@ Sub RTriangleind(ByRef reader)
 
           If (1 And PropDatabyte) Then
                   itria32 = reader.ReadUint32
-              materialnamelen = materialnamelen + 4
+              propdatabytes = propdatabytes + 4
           End If
           If (2 And PropDatabyte) Then
                   itrib32 = reader.ReadUint32
-              materialnamelen = materialnamelen + 4
+              propdatabytes = propdatabytes + 4
           End If
           If (4 And PropDatabyte) Then
                   itric32 = reader.ReadUint32
-              materialnamelen = materialnamelen + 4
+              propdatabytes = propdatabytes + 4
           End If
           If (8 And PropDatabyte) Then
                   texturep32 = reader.ReadUint32
-                  materialnamelen = materialnamelen + 4
+                  propdatabytes = propdatabytes + 4
               End If
 
           itriang32.Vertidx32 = itria32
@@ -1025,25 +1025,25 @@ Sub RTriangleind(ByRef reader)
       Else
           For ob As Integer = 0 To numoel - 1
               Dim oblen As UInt32 = reader.ReadUInt32()
-              Dim materialnamelen As Integer = 0
+              Dim propdatabytes As Integer = 0
 
               For i As Integer = 0 To 2
           Dim itriang16 As New ITRIIDX
           If (1 And PropDatabyte) Then
               itria32 = reader.ReadUint16
-              materialnamelen = materialnamelen + 2
+              propdatabytes = propdatabytes + 2
           End If
           If (2 And PropDatabyte) Then
               itrib32 = reader.ReadUint16
-              materialnamelen = materialnamelen + 2
+              propdatabytes = propdatabytes + 2
           End If
           If (4 And PropDatabyte) Then
               itric32 = reader.ReadUint16
-              materialnamelen = materialnamelen + 2
+              propdatabytes = propdatabytes + 2
           End If
           If (8 And PropDatabyte) Then
             texturep32 = reader.ReadUint16
-            materialnamelen = materialnamelen + 2
+            propdatabytes = propdatabytes + 2
           End If
 
           itriang16.Vertidx32 = itria32

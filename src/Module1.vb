@@ -364,8 +364,6 @@ Public Sub Main()
 
       Using reader As BinaryReader = New BinaryReader(File.Open(filein, FileMode.Open, FileAccess.Read))
 
-        Dim pos As Integer = 0
-
         Dim length As Integer = CInt(reader.BaseStream.Length)
 
         ' Header: UInt16 version, UInt16 magic number, UInt32 creation time, then the object
@@ -808,7 +806,6 @@ Sub RPoints(ByRef reader)
       ' Layout: first property (type, UInt32 length, material name of that many chars), second
       ' property (type, UInt32 length, one flag byte), then numoel index records.
       Dim point As New PNTOBJ
-      Dim pointidxlist As New List(Of POINTIDX)
       Dim vertp32 As UInt32
       Dim normp32 As UInt32
       Dim colorp32 As UInt32
@@ -947,7 +944,6 @@ Sub RTriangleind(ByRef reader)
       Dim itrib32 As UInt32
       Dim itric32 As UInt32
       Dim texturep32 As UInt32
-      Dim itriangleidxlist As New List(Of ITRIIDX)
 
       Dim PropType1 As Char = reader.ReadChar
       Dim Propt1 As Integer = Asc(PropType1)
@@ -1876,7 +1872,7 @@ Sub Outboundary()
 
   End Sub
 
-'Subroutine generale ultimo step glueing - stadio 1
+'Subroutine generale ultimo step glueing
 
 Sub Gluetri(ByRef _bobj As BOUNDOBJ)
 
@@ -1918,7 +1914,6 @@ Sub Gluetri(ByRef _bobj As BOUNDOBJ)
   Dim nrows As Integer
 
   Dim coordinata2 As Double
-  Dim coordinata0 As Double
 
 
   Dim boundtype As String
@@ -2047,7 +2042,7 @@ Sub Gluetri(ByRef _bobj As BOUNDOBJ)
             Console.WriteLine("vertice 1: TX " & TextureList(CInt(ItriobjList(nuovitr).ItriidxList(itripuntivert(1)).Textidx32)).Textx & " TY " & TextureList(CInt(ItriobjList(nuovitr).ItriidxList(itripuntivert(1)).Textidx32)).Texty)
             Console.WriteLine("vertice 2: TX " & TextureList(CInt(ItriobjList(nuovitr).ItriidxList(itripuntivert(2)).Textidx32)).Textx & " TY " & TextureList(CInt(ItriobjList(nuovitr).ItriidxList(itripuntivert(2)).Textidx32)).Texty)
             Console.WriteLine("vertice 3: TX " & TextureList(CInt(ItriobjList(nuovitr).ItriidxList(itripuntivert(3)).Textidx32)).Textx & " TY " & TextureList(CInt(ItriobjList(nuovitr).ItriidxList(itripuntivert(3)).Textidx32)).Texty)
-            Console.WriteLine("Righe itriidx: " & itripuntivert(1) & " " & itripuntivert(2) & " " & itripuntivert(3), MsgBoxStyle.OkOnly)
+            Console.WriteLine("Righe itriidx: " & itripuntivert(1) & " " & itripuntivert(2) & " " & itripuntivert(3))
             Console.WriteLine("Clockwise: " & clockwise(ItriobjList(nuovitr).ItriidxList(itripuntivert(1)).Vertidx32, ItriobjList(nuovitr).ItriidxList(itripuntivert(2)).Vertidx32, ItriobjList(nuovitr).ItriidxList(itripuntivert(3)).Vertidx32))
             Console.WriteLine("Clockwise scambiato: " & clockwise(ItriobjList(nuovitr).ItriidxList(itripuntivert(2)).Vertidx32, ItriobjList(nuovitr).ItriidxList(itripuntivert(1)).Vertidx32, ItriobjList(nuovitr).ItriidxList(itripuntivert(3)).Vertidx32))
           End If
@@ -2068,7 +2063,6 @@ Sub Gluetri(ByRef _bobj As BOUNDOBJ)
           ' and vb2 at 0.25 gives kb1 = 0 and kb2 = 2, raised to 3 below.
           For Each bcc As BCOORD In _bobj.BcoordList
             coordinata2 = bcc.xc
-            coordinata0 = bcc.yc
             If boundtype = "fi" Then
               If coordinata2 < VertexList(CInt(vb1)).Verty Then
                 kb1 = kb
